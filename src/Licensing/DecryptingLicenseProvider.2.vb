@@ -663,7 +663,7 @@ Partial Friend Class DecryptingLicenseProvider
 
     <MethodImpl(MethodImplOptions.NoInlining)>
     Friend Shared Function ForwardIl(ByVal first As Object, ByVal second As Object, ByVal third As Object) As UInteger
-        Return il(first, second, third)
+        Return WriteStorageFile(first, second, third)
     End Function
 
     <MethodImpl(MethodImplOptions.NoInlining)>
@@ -696,7 +696,7 @@ Partial Friend Class DecryptingLicenseProvider
 
     <MethodImpl(MethodImplOptions.NoInlining)>
     Friend Shared Function CombineFlags(ByVal flag1 As Boolean, ByVal flag2 As Boolean, ByVal flag3 As Boolean, ByVal flag4 As Boolean, ByVal flag5 As Boolean, ByVal flag6 As Boolean) As Object
-        Return ih(flag1, flag2, flag3, flag4, flag5, flag6)
+        Return Resolve(flag1, flag2, flag3, flag4, flag5, flag6)
     End Function
 
     ''' <summary>

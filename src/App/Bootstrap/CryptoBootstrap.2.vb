@@ -7,7 +7,7 @@ Partial Friend Class CryptoBootstrap
     Public Sub New()
         ' Warm-up runs on every construction and finishes before this instance is registered.
         Initialize()
-        Register(Me)
+        Startup.Bootstrapper.RegisterInstance(Me)
     End Sub
 #End Region
 

@@ -94,7 +94,7 @@ Friend Partial Class LicenseChecker
     End Function
 
     Friend Shared Function CreateLicenseInfo(mbVolume As Boolean, physycalMem As Boolean, hddid As Boolean, Memory As Boolean, cpuId As Boolean, macAddress As Boolean) As Object
-        Return DecryptingLicenseProvider.ih(mbVolume, physycalMem, hddid, Memory, cpuId, macAddress)
+        Return DecryptingLicenseProvider.Resolve(mbVolume, physycalMem, hddid, Memory, cpuId, macAddress)
     End Function
 
     Friend Shared Sub InitializeRuntime()
