@@ -7,10 +7,6 @@ Public Class EvaluationTests
         Return New LicenseKeyValidator() With {.TerminateOnExpiry = False}
     End Function
 
-    Private Shared Function Status() As LicenseStatus
-        Return StateHolder.GetState().GetStatus()
-    End Function
-
     <Fact>
     Public Sub EachStartCountsARunInEveryStoreEncrypted()
         For run As Integer = 1 To 3

@@ -1,10 +1,6 @@
 Public Class LicenceTests
     Inherits StoresTest
 
-    Private Shared Function Status() As LicenseStatus
-        Return StateHolder.GetState().GetStatus()
-    End Function
-
     <Fact>
     Public Sub TheStartGrantsAFreshMachineAndRefusesAUsedUpOne()
         Assert.True(DecryptingLicenseProvider.IsLicensed())

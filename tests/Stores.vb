@@ -1,5 +1,4 @@
 Imports System.Security.Cryptography
-Imports System.Windows.Forms
 Imports Microsoft.Win32
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -26,6 +25,10 @@ Public MustInherit Class StoresTest
             File.Delete(name)
         Next
     End Sub
+
+    Friend Shared Function Status() As LicenseStatus
+        Return StateHolder.GetState().GetStatus()
+    End Function
 
     Friend Shared Function NewState(ByVal daysUsed As Integer, ByVal lastCheck As DateTime, ByVal runs As Integer) As RsaCipher
         Return New RsaCipher() With {.DaysUsed = daysUsed, .LastCheckDate = lastCheck, .RunCount = runs}
