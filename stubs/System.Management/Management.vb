@@ -15,8 +15,10 @@ Namespace System.Management
                 Case "Win32_BaseBoard"
                     If File.Exists("/sys/class/dmi/id/board_serial") Then found.Add(New ManagementBaseObject("SerialNumber", File.ReadAllText("/sys/class/dmi/id/board_serial").Trim()))
                 Case "Win32_PhysicalMemory"
-                    Dim blocks As Integer = Directory.GetDirectories("/sys/devices/system/memory", "memory*").Count(Function(block) File.ReadAllText(Path.Combine(block, "online")).Trim() = "1")
-                    found.Add(New ManagementBaseObject("Capacity", blocks * Convert.ToUInt64(File.ReadAllText("/sys/devices/system/memory/block_size_bytes").Trim(), 16)))
+                    If File.Exists("/sys/devices/system/memory/block_size_bytes") Then
+                        Dim blocks As Integer = Directory.GetDirectories("/sys/devices/system/memory", "memory*").Count(Function(block) File.ReadAllText(Path.Combine(block, "online")).Trim() = "1")
+                        found.Add(New ManagementBaseObject("Capacity", blocks * Convert.ToUInt64(File.ReadAllText("/sys/devices/system/memory/block_size_bytes").Trim(), 16)))
+                    End If
                 Case "Win32_DiskDrive"
                     For Each disk As String In Directory.GetDirectories("/sys/block").OrderBy(Function(name) name)
                         Dim serial As String = Path.Combine(disk, "serial")
@@ -49,9 +51,14 @@ Namespace System.Management
 
         ''' <summary>
         ''' As Windows gives it: the CPUID feature bits (EDX) and signature (EAX) of the first
-        ''' processor, in hex.
+        ''' processor, in hex. On Arm: the first processor's implementer, variant, architecture,
+        ''' part and revision, laid out as in its main ID register, in hex.
         ''' </summary>
         Private Shared Function ProcessorId() As String
+            Dim implementer As String = ReadField("/proc/cpuinfo", "CPU implementer")
+            If implementer <> "" Then
+                Return ((Convert.ToInt64(implementer, 16) << 24) Or (Convert.ToInt64(ReadField("/proc/cpuinfo", "CPU variant"), 16) << 20) Or (CLng(ReadField("/proc/cpuinfo", "CPU architecture")) << 16) Or (Convert.ToInt64(ReadField("/proc/cpuinfo", "CPU part"), 16) << 4) Or CLng(ReadField("/proc/cpuinfo", "CPU revision"))).ToString("X8")
+            End If
             Dim family As Integer = CInt(ReadField("/proc/cpuinfo", "cpu family"))
             Dim model As Integer = CInt(ReadField("/proc/cpuinfo", "model"))
             Dim baseFamily As Integer = Math.Min(family, 15)
