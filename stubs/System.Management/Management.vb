@@ -13,7 +13,11 @@ Namespace System.Management
             Dim found As New List(Of ManagementBaseObject)
             Select Case ClassName
                 Case "Win32_BaseBoard"
-                    If File.Exists("/sys/class/dmi/id/board_serial") Then found.Add(New ManagementBaseObject("SerialNumber", File.ReadAllText("/sys/class/dmi/id/board_serial").Trim()))
+                    ' The board serial is root's alone to read: for another user there is no instance.
+                    Try
+                        If File.Exists("/sys/class/dmi/id/board_serial") Then found.Add(New ManagementBaseObject("SerialNumber", File.ReadAllText("/sys/class/dmi/id/board_serial").Trim()))
+                    Catch ex As UnauthorizedAccessException
+                    End Try
                 Case "Win32_PhysicalMemory"
                     If File.Exists("/sys/devices/system/memory/block_size_bytes") Then
                         Dim blocks As Integer = Directory.GetDirectories("/sys/devices/system/memory", "memory*").Count(Function(block) File.ReadAllText(Path.Combine(block, "online")).Trim() = "1")
