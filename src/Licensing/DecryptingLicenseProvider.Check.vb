@@ -193,7 +193,7 @@ Namespace Licensing
             Return Resolve(True, False, False, False, True, True)
         End Function
 
-        Friend Shared Function ig(ByVal value As Object) As Object
+        Friend Shared Function Identity(ByVal value As Object) As Object
             Return value
         End Function
 

@@ -152,7 +152,7 @@ Partial Friend Class DecryptingLicenseProvider
 
     <MethodImpl(MethodImplOptions.NoInlining)>
     Friend Shared Function PassThroughValue(ByVal value As Object) As Object
-        Return ig(value)
+        Return Identity(value)
     End Function
 
     <MethodImpl(MethodImplOptions.NoInlining)>
@@ -219,7 +219,7 @@ Partial Friend Class DecryptingLicenseProvider
     End Function
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function ForwardIi(ByVal value As Object) As Object
+    Friend Shared Function ForwardDecryptString(ByVal value As Object) As Object
         Return DecryptString(value)
     End Function
 
@@ -662,7 +662,7 @@ Partial Friend Class DecryptingLicenseProvider
     End Sub
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function ForwardIl(ByVal first As Object, ByVal second As Object, ByVal third As Object) As UInteger
+    Friend Shared Function ForwardWriteStorageFile(ByVal first As Object, ByVal second As Object, ByVal third As Object) As UInteger
         Return WriteStorageFile(first, second, third)
     End Function
 
@@ -681,7 +681,7 @@ Partial Friend Class DecryptingLicenseProvider
     ''' CreateSymmetricDecryptor.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub SetCipherMode2(ByVal algorithm As Object, ByVal mode As CipherMode)
+    Friend Shared Sub SetCipherMode(ByVal algorithm As Object, ByVal mode As CipherMode)
         DirectCast(algorithm, SymmetricAlgorithm).Mode = mode
     End Sub
 
@@ -843,7 +843,7 @@ Partial Friend Class DecryptingLicenseProvider
     End Function
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function GetManifestResourceNames2(ByVal target As Object) As Object
+    Friend Shared Function GetManifestResourceNames(ByVal target As Object) As Object
         Return DirectCast(target, System.Reflection.Assembly).GetManifestResourceNames()
     End Function
 
