@@ -25,9 +25,9 @@ Friend Partial Class LicenseChecker
         ' it untouched, the result is "".
         LastResult = ""
 
-        Dim xc As New DecryptingLicenseProvider
+        Dim provider As New DecryptingLicenseProvider
 
-        xc.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, False, True, False, "", "", Nothing, False)
+        provider.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, False, True, False, "", "", Nothing, False)
 
         ' DirectCast throws InvalidCastException if a non-String was stored here.
         Return DirectCast(LastResult, String)
@@ -37,10 +37,10 @@ Friend Partial Class LicenseChecker
 
         LastResult = ""
 
-        Dim xc As New DecryptingLicenseProvider
+        Dim provider As New DecryptingLicenseProvider
         ' Same call as the parameterless overload, except the eighth argument is built from the
         ' six selections instead of "".
-        xc.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, False, True, False, DirectCast(CreateLicenseInfo(mbVolume, physycalMem, hddid, Memory, cpuId, macAddress), String), "", Nothing, False)
+        provider.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, False, True, False, DirectCast(CreateLicenseInfo(mbVolume, physycalMem, hddid, Memory, cpuId, macAddress), String), "", Nothing, False)
 
         Return DirectCast(LastResult, String)
     End Function
@@ -51,11 +51,11 @@ Friend Partial Class LicenseChecker
         Return False
     End Function
 
-    Public Shared Function HasLicenseFile(dotnetVersion As Object) As Boolean
+    Public Shared Function HasLicenseFile(licenseFile As Object) As Boolean
 
-        Dim xc As New DecryptingLicenseProvider
+        Dim provider As New DecryptingLicenseProvider
         ' Only a Nothing result means no file; any other value returns True.
-        If xc.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, False, False, True, DirectCast(dotnetVersion, String), "", Nothing, False) Is Nothing Then
+        If provider.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, False, False, True, DirectCast(licenseFile, String), "", Nothing, False) Is Nothing Then
             Return False
         Else
             Return True

@@ -40,14 +40,14 @@ Friend Partial Class StateHolder
     ''' Typed Object, so SetState accepts anything. GetState throws InvalidCastException unless this
     ''' holds a LicenseHost or Nothing.
     ''' </summary>
-    Private Shared Checker As Object
+    Private Shared State As Object
 
     Public Shared Function GetState() As LicenseHost
-        Return CType(Checker, LicenseHost)
+        Return CType(State, LicenseHost)
     End Function
 
     Public Shared Sub SetState(value As Object)
-        Checker = value
+        State = value
     End Sub
 
     Public Shared Function GetKeyBytes() As Byte()
@@ -57,20 +57,20 @@ Friend Partial Class StateHolder
 
     End Function
 
-    Public Shared Sub SaveLicenseText(version As Object)
+    Public Shared Sub SaveLicenseText(licenseText As Object)
 
-        Dim xc As New DecryptingLicenseProvider
+        Dim provider As New DecryptingLicenseProvider
         ' Both save calls differ only in where the payload goes: text is the ninth argument and
         ' bytes the tenth, with the other left empty.
-        xc.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, True, False, False, "", DirectCast(version, String), Nothing, False)
+        provider.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, True, False, False, "", DirectCast(licenseText, String), Nothing, False)
 
     End Sub
 
     Public Shared Sub SaveLicenseBytes(data As Object)
 
-        Dim xc As New DecryptingLicenseProvider
+        Dim provider As New DecryptingLicenseProvider
         ' data must be a Byte array or Nothing, or DirectCast throws before the call.
-        xc.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, True, False, False, "", "", DirectCast(data, Byte()), False)
+        provider.hw(Nothing, ResolveType(ResolveHandle(33554475)), Nothing, True, True, False, False, "", "", DirectCast(data, Byte()), False)
 
     End Sub
 
@@ -82,7 +82,7 @@ Friend Partial Class StateHolder
     Shared Sub New()
         InitializeRuntime()
         ' Gives GetState a LicenseHost before the first SetState call.
-        Checker = New LicenseHost()
+        State = New LicenseHost()
     End Sub
 
     Friend Shared Function ResolveHandle(token As Integer) As RuntimeTypeHandle
